@@ -92,4 +92,44 @@ Public Class ServicoTests
             Assert.Contains("OnCommitted", Servico.Executa("mono", "/usr/lib/mono/4.5/installutil.exe DravaDor.exe", S.Pasta))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub BackupAgendadoCopiaOZipDeCadaBanco()
+        Dim Raiz As String = Path.Combine(Path.GetTempPath(), "DravaDor-" & Guid.NewGuid().ToString("N"))
+        Dim Bancos As New Dictionary(Of String, Byte()) From {{"Loja", New Byte(99999) {}}, {"Caixa", New Byte(5000) {}}}
+        Dim Aleatorio As New Random()
+        Directory.CreateDirectory(Path.Combine(Raiz, "Dados"))
+        For Each Banco As KeyValuePair(Of String, Byte()) In Bancos
+            Aleatorio.NextBytes(Banco.Value)
+            File.WriteAllBytes(Path.Combine(Raiz, "Dados", Banco.Key & ".mdf"), Banco.Value)
+            Directory.CreateDirectory(Path.Combine(Raiz, "Cópias " & Banco.Key))
+        Next
+        Dim SqlServer As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServer.exe") & " 14331 " & Raiz & "/Dados sa backup") With {.UseShellExecute = False})
+        ' The first tick comes 10 s after the start: HoraBK is a minute with time left for it.
+        If Now.Second > 35 Then Thread.Sleep((61 - Now.Second) * 1000)
+        Dim Hora As String = Format(Now, "HH:mm")
+        Dim Conexao As String = "Servidor=127.0.0.1,14331" & vbLf & "HoraBK=" & Hora & vbLf & "Usuario=sa" & vbLf
+        Dim Ini As String = "[Log]" & vbLf & "Gera=1" & vbLf &
+            "[Conexao]" & vbLf & Conexao & "Senha=backup" & vbLf & "Banco=Loja" & vbLf & "CaminhoBK=" & Raiz & "/Cópias Loja" & vbLf &
+            "[conexao0]" & vbLf & Conexao & "senha = backup" & vbLf & " Banco = Caixa " & vbLf & "CaminhoBK=" & Raiz & "/Cópias Caixa" & vbLf &
+            "[Conexao1]" & vbLf & Conexao & "Senha=backup" & vbLf & "CaminhoBK=" & Raiz & vbLf &
+            "[Conexao2]" & vbLf & Conexao & "Senha=errada" & vbLf & "Banco=Loja" & vbLf & "CaminhoBK=" & Raiz & vbLf
+        Try
+            Using S As New Servico(Ini)
+                Assert.True(S.Espera("Erro: Login failed for user 'sa'.", 40), S.Eventos())
+                Assert.Equal(2, S.Eventos().Split({"Backup Executado com Sucesso!"}, StringSplitOptions.None).Length - 1)
+                Assert.Equal(2, S.Eventos().Split({"Não foi possivel conectar a base."}, StringSplitOptions.None).Length - 1)
+                For Each Banco As KeyValuePair(Of String, Byte()) In Bancos
+                    Dim Copia As New MemoryStream
+                    Using Zip As New GZipStream(File.OpenRead(Path.Combine(Raiz, "Cópias " & Banco.Key, Format(Now, "ddd") & ".Zip")), CompressionMode.Decompress)
+                        Zip.CopyTo(Copia)
+                    End Using
+                    Assert.Equal(Banco.Value, Copia.ToArray())
+                Next
+            End Using
+        Finally
+            SqlServer.Kill()
+            Directory.Delete(Raiz, True)
+        End Try
+    End Sub
 End Class
