@@ -106,7 +106,7 @@ Public Class EvdelixBackup
         ' at once.
         UltAtualizacao = DateAdd(DateInterval.Day, -1, Now())
         ' A missing key falls back to "0", which leaves event log writing off.
-        GeraLog = IIf(GetINI(ini, "Log", "Gera", "0") = 0, False, True)
+        GeraLog = IIf(GetINI(ini, "Log", "Gera", "0") = "0", False, True)
         Mensagem("Processo Iniciado")
 
     End Sub
@@ -120,7 +120,7 @@ Public Class EvdelixBackup
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
         Dim Secao As String = "Conexao"
         Dim Horario As Date = Date.Now()
-        If Format(UltAtualizacao, "dd/mm/yyyy") <> Format(Horario, "dd/mm/yyyy") Then
+        If Format(UltAtualizacao, "dd/MM/yyyy HH:mm") <> Format(Horario, "dd/MM/yyyy HH:mm") Then
             TestaSessao(Secao, Horario)
             ' Checks "Conexao" and then "Conexao0" to "Conexao9", at most eleven databases.
             For X As Integer = 0 To 9
@@ -162,40 +162,41 @@ Public Class EvdelixBackup
         ' Takes the folder of the database's first data file (type 0), so the .BK and .Zip are
         ' written beside the data files. compactaArquivo opens that same path locally, so this
         ' relies on the service running on the SQL Server host.
-        Comando.CommandText = "select Top 1 name,physical_name as p from sys.database_files where type=0"
-        Reader = Comando.ExecuteReader
-        Using (Reader)
-            If Reader.Read Then
-                path = Reader.GetString(1)
-                ' Keeps the trailing backslash, e.g. "D:\Data\Loja.mdf" gives "D:\Data\". With no
-                ' row, path stays empty.
-                path = Microsoft.VisualBasic.Left(path, InStrRev(Reader.GetString(1), "\", -1, CompareMethod.Text))
-            End If
-
-        End Using
-        Mensagem("backup database " & GetINI(ini, Secao, "Banco", "") & " to disk = '" & path & GetINI(ini, Secao, "Banco", "") & ".BK' with init")
-        ' "with init" overwrites any earlier backup in the same .BK file instead of appending to
-        ' it.
-        Comando.CommandText = "backup database @Banco to disk = @Arquivo with init"
-        Comando.Parameters.AddWithValue("@Banco", GetINI(ini, Secao, "Banco", ""))
-        Comando.Parameters.AddWithValue("@Arquivo", path & GetINI(ini, Secao, "Banco", "") & ".BK")
-        ' 1800 seconds gives the backup up to 30 minutes.
-        Comando.CommandTimeout = 1800
         Try
+            Comando.CommandText = "select Top 1 name,physical_name as p from sys.database_files where type=0"
+            Reader = Comando.ExecuteReader
+            Using (Reader)
+                If Reader.Read Then
+                    path = Reader.GetString(1)
+                    ' Keeps the trailing backslash, e.g. "D:\Data\Loja.mdf" gives "D:\Data\". With no
+                    ' row, path stays empty.
+                    path = Microsoft.VisualBasic.Left(path, InStrRev(Reader.GetString(1), "\", -1, CompareMethod.Text))
+                End If
+
+            End Using
+            Mensagem("backup database " & GetINI(ini, Secao, "Banco", "") & " to disk = '" & path & GetINI(ini, Secao, "Banco", "") & ".BK' with init")
+            ' "with init" overwrites any earlier backup in the same .BK file instead of appending to
+            ' it.
+            Comando.CommandText = "backup database @Banco to disk = @Arquivo with init"
+            Comando.Parameters.AddWithValue("@Banco", GetINI(ini, Secao, "Banco", ""))
+            Comando.Parameters.AddWithValue("@Arquivo", path & GetINI(ini, Secao, "Banco", "") & ".BK")
+            ' 1800 seconds gives the backup up to 30 minutes.
+            Comando.CommandTimeout = 1800
             Comando.ExecuteNonQuery()
             ' Named after the weekday abbreviation in the current culture, e.g. "Mon.Zip", so
             ' seven files rotate and each is replaced a week later. The content is a GZip stream
             ' despite the .Zip extension.
-            compactaArquivo(path & GetINI(ini, Secao, "Banco", "") & ".BK", path & Format(Date.Now, "ddd") & ".Zip")
-            CopiarArq(path & Format(Date.Now, "ddd") & ".Zip", GetINI(ini, Secao, "CaminhoBK", "") & "\" & Format(Date.Now, "ddd") & ".Zip", True)
-            ' Logged whenever the backup command returns, because compactaArquivo and CopiarArq
-            ' log their own errors without rethrowing.
+            Dim Dia As String = Format(Date.Now, "ddd")
+            compactaArquivo(path & GetINI(ini, Secao, "Banco", "") & ".BK", path & Dia & ".Zip")
+            CopiarArq(path & Dia & ".Zip", GetINI(ini, Secao, "CaminhoBK", "") & "\" & Dia & ".Zip", True)
+            ' Logged only when the Zip was made and copied: compactaArquivo and CopiarArq log
+            ' their errors and rethrow them.
             Mensagem("Backup Executado com Sucesso!")
 
         Catch ex As Exception
             Erro(ex)
         Finally
-            Comando.Clone()
+            Comando.Dispose()
             Conn.Close()
         End Try
 
@@ -241,7 +242,7 @@ Public Class EvdelixBackup
     End Sub
 
     ''' <summary>
-    ''' Failures are logged and swallowed, so the caller cannot tell whether the copy happened.
+    ''' Failures are logged and rethrown.
     ''' </summary>
     Public Sub CopiarArq(ByVal CaminhoFonte As String, ByVal CaminhoDestino As String, Optional ByVal Sobrepor As Boolean = False)
         Try
@@ -251,6 +252,7 @@ Public Class EvdelixBackup
 
         Catch ex As Exception
             Call Erro(ex)
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -372,13 +374,14 @@ Public Class EvdelixBackup
 
         Catch e As Exception
             Mensagem(e.Message)
+            Throw
 
         Finally
-            inStream.Close()
+            If inStream IsNot Nothing Then inStream.Close()
             ' Close gzipped before destino so the final compressed block and GZip footer are
             ' flushed into the file; leaveOpen True means closing gzipped leaves destino open.
-            gzipped.Close()
-            destino.Close()
+            If gzipped IsNot Nothing Then gzipped.Close()
+            If destino IsNot Nothing Then destino.Close()
 
         End Try
     End Sub

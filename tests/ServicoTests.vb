@@ -113,7 +113,8 @@ Public Class ServicoTests
             "[Conexao]" & vbLf & Conexao & "Senha=backup" & vbLf & "Banco=Loja" & vbLf & "CaminhoBK=" & Raiz & "/Cópias Loja" & vbLf &
             "[conexao0]" & vbLf & Conexao & "senha = backup" & vbLf & " Banco = Caixa " & vbLf & "CaminhoBK=" & Raiz & "/Cópias Caixa" & vbLf &
             "[Conexao1]" & vbLf & Conexao & "Senha=backup" & vbLf & "CaminhoBK=" & Raiz & vbLf &
-            "[Conexao2]" & vbLf & Conexao & "Senha=errada" & vbLf & "Banco=Loja" & vbLf & "CaminhoBK=" & Raiz & vbLf
+            "[Conexao2]" & vbLf & Conexao & "Senha=backup" & vbLf & "Banco=Loja" & vbLf & "CaminhoBK=" & Raiz & "/Sem pasta" & vbLf &
+            "[Conexao3]" & vbLf & Conexao & "Senha=errada" & vbLf & "Banco=Loja" & vbLf & "CaminhoBK=" & Raiz & vbLf
         Try
             Using S As New Servico(Ini)
                 Assert.True(S.Espera("Erro: Login failed for user 'sa'.", 40), S.Eventos())
