@@ -309,15 +309,15 @@ Public Class EvdelixBackup
 
     ''' <summary>
     ''' Returns False without uploading when FTPBK is empty. FTPBK becomes a folder in the remote
-    ''' path, and the file is always stored as backup.zip.
+    ''' path, and the file is always stored as backup.zip. The account is [FTP] Usuario and Senha.
     ''' </summary>
     Public Function EnviaFTP(ByVal arquivoOrigem As String, ByVal Secao As String) As Boolean
         Dim fileDetail As String() = New String(3) {}
         If GetINI(ini, Secao, "FTPBK", "") = "" Then Exit Function
         fileDetail(0) = "ftp://ftp.backup.example/private/backup_clientes/" & GetINI(ini, Secao, "FTPBK", "") & "/backup.zip"
         fileDetail(1) = arquivoOrigem
-        fileDetail(2) = "backupuser"
-        fileDetail(3) = "<password>"
+        fileDetail(2) = GetINI(ini, "FTP", "Usuario", "")
+        fileDetail(3) = GetINI(ini, "FTP", "Senha", "")
         Try
             Dim uri As Uri = New Uri(fileDetail(0))
             Dim filename As String = fileDetail(1)

@@ -6,7 +6,7 @@ Imports Xunit
 
 ''' <summary>
 ''' UploadFile and EnviaFTP against Debian's pyftpdlib on port 21 of 127.0.0.1, where /etc/hosts
-''' points ftp.backup.example, with the account that EnviaFTP uses.
+''' points ftp.backup.example, with an account that EnviaFTP reads from [FTP] of Util\Config.ini.
 ''' </summary>
 Public Class FtpTests
     Implements IDisposable
@@ -22,7 +22,7 @@ Public Class FtpTests
         Directory.CreateDirectory(Path.Combine(Raiz, "Local"))
         Directory.CreateDirectory(Path.Combine(Raiz, "FTP", "private", "backup_clientes", "loja1"))
         File.WriteAllBytes(Arquivo, Conteudo)
-        Servidor = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 21 -w -u backupuser -P ""<password>"" -d " & Raiz & "/FTP") With {.UseShellExecute = False, .RedirectStandardError = True})
+        Servidor = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 21 -w -u cliente -P segredo -d " & Raiz & "/FTP") With {.UseShellExecute = False, .RedirectStandardError = True})
         Servidor.BeginErrorReadLine()
         For Tentativa As Integer = 1 To 50
             Try
@@ -43,13 +43,13 @@ Public Class FtpTests
 
     <Fact>
     Public Sub UploadFileGuardaOsBytesComONomeLocal()
-        Assert.True(Backup.UploadFile("ftp://ftp.backup.example", "", Path.Combine(Raiz, "Local"), "Tue.Zip", "backupuser", "<password>"))
+        Assert.True(Backup.UploadFile("ftp://ftp.backup.example", "", Path.Combine(Raiz, "Local"), "Tue.Zip", "cliente", "segredo"))
         Assert.Equal(File.ReadAllBytes(Arquivo), File.ReadAllBytes(Path.Combine(Raiz, "FTP", "Tue.Zip")))
     End Sub
 
     <Fact>
     Public Sub UploadFileComSenhaErradaRetornaFalse()
-        Assert.False(Backup.UploadFile("ftp://ftp.backup.example", "copia.zip", Path.Combine(Raiz, "Local"), "Tue.Zip", "backupuser", "errada"))
+        Assert.False(Backup.UploadFile("ftp://ftp.backup.example", "copia.zip", Path.Combine(Raiz, "Local"), "Tue.Zip", "cliente", "errada"))
         Assert.False(File.Exists(Path.Combine(Raiz, "FTP", "copia.zip")))
     End Sub
 
@@ -58,7 +58,7 @@ Public Class FtpTests
     Public Sub EnviaFTPGuardaBackupZipNaPastaDoCliente()
         Dim Util As String = Path.Combine(Application.StartupPath, "Util")
         Directory.CreateDirectory(Util)
-        File.WriteAllText(Path.Combine(Util, "Config.ini"), "[Cliente]" & vbLf & "FTPBK=loja1" & vbLf & "[SemFTP]" & vbLf & "FTPBK=" & vbLf)
+        File.WriteAllText(Path.Combine(Util, "Config.ini"), "[FTP]" & vbLf & "Usuario=cliente" & vbLf & "Senha=segredo" & vbLf & "[Cliente]" & vbLf & "FTPBK=loja1" & vbLf & "[SemFTP]" & vbLf & "FTPBK=" & vbLf)
         Try
             Assert.True(Backup.EnviaFTP(Arquivo, "Cliente"))
             Dim Enviado As String = Path.Combine(Raiz, "FTP", "private", "backup_clientes", "loja1", "backup.zip")
