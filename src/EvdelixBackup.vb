@@ -208,16 +208,16 @@ Public Class EvdelixBackup
     Private Function Conecta(ByVal Secao As String) As SqlConnection
         Dim Conn As SqlConnection = Nothing
         Dim ConnStr As String
-        Dim Servidor_, Banco, User, Senha As String
-        Servidor_ = GetINI(ini, Secao, "Servidor", String.Empty)
+        Dim Servidor, Banco, User, Senha As String
+        Servidor = GetINI(ini, Secao, "Servidor", String.Empty)
         Banco = GetINI(ini, Secao, "Banco", String.Empty)
         User = GetINI(ini, Secao, "Usuario", "sa")
         Senha = GetINI(ini, Secao, "Senha", "<password>")
 
-        If Servidor_ = String.Empty Or Banco = String.Empty Then
+        If Servidor = String.Empty Or Banco = String.Empty Then
             Return Conn
         End If
-        ConnStr = "Data Source=" & Servidor_ & ";Initial Catalog=" & Banco & ";User ID=" & User & ";Password=" & Senha
+        ConnStr = "Data Source=" & Servidor & ";Initial Catalog=" & Banco & ";User ID=" & User & ";Password=" & Senha
         Try
             Conn = New SqlConnection
             Conn.ConnectionString = ConnStr
@@ -325,10 +325,10 @@ Public Class EvdelixBackup
             ftpRequest.Method = WebRequestMethods.Ftp.UploadFile
             ftpRequest.UseBinary = True
             Dim fileStream As FileStream = New FileStream(fileDetail(1), FileMode.Open)
-            Dim banaryReader As BinaryReader = New BinaryReader(fileStream)
+            Dim binaryReader As BinaryReader = New BinaryReader(fileStream)
             ' The whole file is held in memory before sending.
-            Dim fileContents() As Byte = banaryReader.ReadBytes(fileStream.Length)
-            banaryReader.Close()
+            Dim fileContents() As Byte = binaryReader.ReadBytes(fileStream.Length)
+            binaryReader.Close()
             fileStream.Close()
             ftpRequest.ContentLength = fileContents.Length
             ftpRequest.Credentials = New NetworkCredential(fileDetail(2), fileDetail(3))
