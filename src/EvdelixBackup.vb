@@ -279,7 +279,7 @@ Public Class EvdelixBackup
         Dim ftpRequest As System.Net.FtpWebRequest
         fCurrentStream = vCurrentFile.OpenRead()
         Try
-            ftpRequest = HttpWebRequest.Create(New Uri(fCurrentTarget))
+            ftpRequest = FtpWebRequest.Create(New Uri(fCurrentTarget))
             ftpRequest.Credentials = New NetworkCredential(FTPUserID, FTPPassword)
             ftpRequest.KeepAlive = False
             ftpRequest.Method = WebRequestMethods.Ftp.UploadFile
@@ -320,7 +320,6 @@ Public Class EvdelixBackup
         fileDetail(3) = GetINI(ini, "FTP", "Senha", "")
         Try
             Dim uri As Uri = New Uri(fileDetail(0))
-            Dim filename As String = fileDetail(1)
             Dim ftpRequest As FtpWebRequest = FtpWebRequest.Create(uri)
             ftpRequest.Method = WebRequestMethods.Ftp.UploadFile
             ftpRequest.UseBinary = True
@@ -361,7 +360,7 @@ Public Class EvdelixBackup
             ' Bound 4096 gives 4097 bytes; each read uses only 4096.
             Dim buffer(4096) As Byte
 
-            While (1)
+            While True
                 Dim n As Integer
 
                 n = inStream.Read(buffer, 0, 4096)
