@@ -346,9 +346,9 @@ Public Class EvdelixBackup
     Public Sub compactaArquivo(ByVal arquivoOrigem As String, ByVal arquivoDestino As String)
 
         ' Informar o arquivo a ser compactado
-        Dim gzipped As GZipStream
-        Dim destino As FileStream
-        Dim inStream As FileStream
+        Dim gzipped As GZipStream = Nothing
+        Dim destino As FileStream = Nothing
+        Dim inStream As FileStream = Nothing
 
         Try
 
